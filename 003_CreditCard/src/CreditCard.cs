@@ -241,7 +241,7 @@ namespace CreditCard
                 string yearStr = year.ToString();
                 string[] formats = { "yy", "yyyy" };
                 DateTime t = DateTime.ParseExact(s: yearStr, formats: formats, provider: CultureInfo.InvariantCulture, style: DateTimeStyles.None);
-                ExpiryYear = t.Year;
+                ExpiryYear = yearStr.Length > 2 ? t.Year : t.Year % 100; // "yy" alone could read 19yy; two digits are 20yy below
             }
 
 
@@ -388,10 +388,10 @@ namespace CreditCard
             switch (CardType)
             {
                 case CardTypes.Amex:
-                    re = new Regex(@"[0-9]{3}");
+                    re = new Regex(@"^[0-9]{4}$");
                     break;
                 default:
-                    re = new Regex(@"[0-9]{4}");
+                    re = new Regex(@"^[0-9]{3}$");
                     break;
             }
 

@@ -174,7 +174,7 @@ Public Class ZtEmailPatient
       "01" & "/" &
       DAL.Clean.CleanString(ntp.CCExpiryMonth, "") & "/" &
       DAL.Clean.CleanString(ntp.CCExpiryYear, "")
-    Me._pendingAmount = clsMiscClasses.RoundMoney(ntp.Amount)
+    Me._pendingAmount = Accounts.AccountUtils.RoundMoney(ntp.Amount)
     Me._practiceName = modLocalSettings.PracticeName
     Me._practiceAddress = modLocalSettings.PracticeAddress
     Me._practiceEmail = modLocalSettings.PracticeEmail

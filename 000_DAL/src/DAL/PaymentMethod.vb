@@ -1,0 +1,28 @@
+Namespace DAL
+    <Models.DbTable("PaymentMethods", "PaymentMethodID")>
+    Public Class PaymentMethod
+        Inherits Models.Model(Of PaymentMethod)
+
+        ''' <summary>
+        ''' The methods the code asks for by name; MethodName gives each one's PaymentMethods.Method text.
+        ''' </summary>
+        Public Enum Methods
+            PrepaidCredit
+            WriteOff
+        End Enum
+
+        Public Property PaymentMethodID As Guid
+        Public Property Method As String
+
+        Public Shared Function MethodName(m As Methods) As String
+            Select Case m
+                Case Methods.PrepaidCredit : Return "Pre-Paid Credit"
+                Case Else : Return "Write Off"
+            End Select
+        End Function
+
+        Public Shared Function GetOneByMethodName(m As Methods) As PaymentMethod
+            Return GetOne("Method = @method", Nothing, New SqlParameter("@method", MethodName(m)))
+        End Function
+    End Class
+End Namespace

@@ -1,0 +1,115 @@
+' Jobs of 004: clsConcurrency called from a SqlDataAdapter's RowUpdated handler when an update or delete
+' meets a row changed or deleted in the database since it was read (database: App.config "Sldb").
+Public Class ConcurrencyTests
+
+    Private Shared ReadOnly Cs As String = ConfigurationManager.ConnectionStrings("Sldb").ConnectionString
+
+    Private Shared Sub Exec(sql As String, ParamArray values As Object())
+        Using con As New SqlConnection(Cs), cmd As New SqlCommand(sql, con)
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            con.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>A table's row (key, a, b) read by an adapter whose RowUpdated handler calls clsConcurrency.</summary>
+    Private Class Conflict
+        Public ReadOnly Ds As New DataSet, Da As SqlDataAdapter, Table As String, Cols As String(), Id As Guid = Guid.NewGuid
+        Public Form As String = "ConcurrencyTests " & Guid.NewGuid.ToString, Unhandled As Boolean
+
+        Public Sub New(table As String, ParamArray cols As String())
+            Me.Table = table : Me.Cols = cols
+            Exec($"INSERT INTO {table} ({cols(0)}, {cols(1)}, {cols(2)}) VALUES (@p0, @p1, @p2)", Id, Guid.NewGuid, Guid.NewGuid)
+            Da = New SqlDataAdapter($"SELECT {String.Join(", ", cols)} FROM {table} WHERE {cols(0)} = @id", Cs)
+            Da.SelectCommand.Parameters.AddWithValue("@id", Id)
+            Dim builder As New SqlCommandBuilder(Da)
+            Da.Fill(Ds, table)
+            AddHandler Da.RowUpdated, AddressOf OnRowUpdated
+        End Sub
+
+        Private Sub OnRowUpdated(sender As Object, e As SqlRowUpdatedEventArgs)
+            If e.Status <> UpdateStatus.ErrorsOccurred OrElse Not TypeOf e.Errors Is DBConcurrencyException Then Return
+            Dim handler As New ConcurrencyHandler.clsConcurrency
+            If Unhandled Then
+                handler.Unhandled(Cs, e, Form, e.StatementType.ToString, Ds, Table, Cols(0))
+            ElseIf e.StatementType = StatementType.Update Then
+                handler.ConcurrencyUpdate(Cs, e, Form, Ds, Table, Cols(0))
+            Else
+                handler.ConcurrencyDelete(Cs, e, Form, Table, Cols(0))
+            End If
+        End Sub
+
+        Public ReadOnly Property Row As DataRow
+            Get
+                Return Ds.Tables(Table).Rows(0)
+            End Get
+        End Property
+
+        ''' <summary>The row as the database now holds it, or Nothing.</summary>
+        Public Function DbRow() As DataRow
+            Dim t As New DataTable
+            Da.Fill(t)
+            Return If(t.Rows.Count = 0, Nothing, t.Rows(0))
+        End Function
+    End Class
+
+    Private Shared Function Log() As String
+        Dim file As String = New ErrorReporter.ErrorReporter("ConcurrencyHandler", "").LogFile
+        Return If(IO.File.Exists(file), IO.File.ReadAllText(file), "")
+    End Function
+
+    <Fact>
+    Public Sub ConcurrencyUpdateMergesTheDatabaseChangesAndWritesTheRow()
+        Dim c As New Conflict("Arrivals", "ArrivalID", "PatientID", "ParentID")
+        Dim dbPatient As Guid = Guid.NewGuid, dbParent As Guid = Guid.NewGuid, memoryPatient As Guid = Guid.NewGuid
+        Exec("UPDATE Arrivals SET PatientID = @p0, ParentID = @p1 WHERE ArrivalID = @p2", dbPatient, dbParent, c.Id)
+        c.Row("PatientID") = memoryPatient
+        c.Da.Update(c.Ds, c.Table)
+        Assert.Equal(memoryPatient, c.DbRow()("PatientID"))  ' changed in memory: keeps its value
+        Assert.Equal(dbParent, c.DbRow()("ParentID"))        ' changed only in the database: taken over
+    End Sub
+
+    <Theory>
+    <InlineData("NeedsToPay", "NeedsToPayID", True)>
+    <InlineData("Arrivals", "ArrivalID", False)>
+    Public Sub ConcurrencyUpdateReinsertsARowDeletedMeanwhileExceptInArrivals(table As String, key As String, reinserted As Boolean)
+        Dim c As New Conflict(table, key, "PatientID", "ParentID")
+        Exec($"DELETE FROM {table} WHERE {key} = @p0", c.Id)
+        Dim memoryParent As Guid = Guid.NewGuid
+        c.Row("ParentID") = memoryParent
+        c.Da.Update(c.Ds, c.Table)
+        If reinserted Then
+            Assert.Equal(memoryParent, c.DbRow()("ParentID"))
+        Else
+            Assert.Null(c.DbRow())
+            Dim report As String = Log()
+            Assert.Contains("ArrivalID: " & c.Id.ToString, report.Substring(report.LastIndexOf("The original row in Arrivals no longer exists. Don't want")))
+        End If
+    End Sub
+
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ConcurrencyDeleteRemovesTheRowWhetherChangedOrAlreadyGone(alreadyGone As Boolean)
+        Dim c As New Conflict("Arrivals", "ArrivalID", "PatientID", "ParentID")
+        Exec(If(alreadyGone, "DELETE FROM Arrivals WHERE ArrivalID = @p0", "UPDATE Arrivals SET ParentID = @p1 WHERE ArrivalID = @p0"), c.Id, Guid.NewGuid)
+        c.Row.Delete()
+        c.Da.Update(c.Ds, c.Table)
+        Assert.Null(c.DbRow())
+    End Sub
+
+    <Fact>
+    Public Sub UnhandledReportsTheConflictToTheLog()
+        Dim c As New Conflict("Arrivals", "ArrivalID", "PatientID", "ParentID") With {.Unhandled = True}
+        Exec("UPDATE Arrivals SET ParentID = @p0 WHERE ArrivalID = @p1", Guid.NewGuid, c.Id)
+        c.Row("PatientID") = Guid.NewGuid
+        Assert.Throws(Of DBConcurrencyException)(Sub() c.Da.Update(c.Ds, c.Table)) ' reported only, not mended
+        Dim report As String = Log()
+        Assert.Contains("ConcurrencyHandler - Unhandled 1", report)
+        Assert.Contains("Source form: " & c.Form, report)
+        Assert.Contains("ArrivalID: " & c.Id.ToString, report)
+    End Sub
+
+End Class
