@@ -94,6 +94,17 @@ Public Class PaymentPassTests
     End Sub
 
     <Fact>
+    Public Sub ACardExpiringWithinTheNoticeIsWarnedOfOnce()
+        Dim ntp = NewNtp("4111111111111111")
+        ntp.PaymentDate = Today.AddDays(7) : ntp.CCExpiryMonth = Today.Month.ToString() : ntp.CCExpiryYear = Today.Year.ToString()
+        ntp.Save()
+        _svc.CheckForItemsToProcess(Nothing)
+        _svc.CheckForItemsToProcess(Nothing)
+        Assert.True(Reload(ntp).ExpiryWarningSent)
+        Assert.Equal(1, CInt(ServiceTests.Sql("SELECT COUNT(*) FROM EmailSmsItems WHERE PatientID = @p0 AND Subject LIKE '%expiring soon'", ntp.PatientID)))
+    End Sub
+
+    <Fact>
     Public Sub ACallWhileAPassRunsReturnsAtOnce()
         Dim ntp = NewNtp("4111111111111111")
         SyncLock ZeroTouchPaymentService.ZTPService.PassLock

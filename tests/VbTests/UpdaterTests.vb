@@ -2,6 +2,7 @@
 ' and stubs/TimeServer (8406, 120 s ahead of this clock), as scripts/services.sh starts them.
 <Collection("ZeroTouch")>
 Public Class UpdaterTests
+    Implements IDisposable
     Private Shared ReadOnly Run As String = If(Environment.GetEnvironmentVariable("RUN"), "run")
     Private ReadOnly _install As String = IO.Path.Combine(IO.Path.GetTempPath(), "zt-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _updater As New ZeroTouchPaymentService.Updater()
@@ -13,6 +14,10 @@ Public Class UpdaterTests
         SetField("_slInstallPath", _install)
         AddHandler _updater.ShutDownZt, Sub() _shutDown.Set()
         ZeroTouchPaymentService.modLocalSettings.InitErrorSender()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.Directory.Delete(_install, True)
     End Sub
 
     Private Sub SetField(name As String, value As Object)

@@ -31,6 +31,8 @@ Namespace Global.PubnubSl
                         RaiseEvent MessageReceived(message.ToObject(Of T)())
                     Next
                 Catch ex As Exception
+                    ' Aborted with the rest of the program: nothing to log.
+                    If TypeOf If(ex.InnerException, ex) Is Threading.ThreadAbortException Then Return
                     ZeroTouchPaymentService.ztpEventLog.WriteToFileLog("PubnubSl.Subscription", ex, {url})
                     Threading.Thread.Sleep(1000)
                 End Try
