@@ -36,6 +36,14 @@ start_services() {
   start_bg checkout mono stubs/Checkout/bin/Debug/Checkout.exe 8403 8404 8405; wait_port 8405 || return 1
   start_bg timeserver mono stubs/TimeServer/bin/Debug/TimeServer.exe 8406 120
 }
+# prepare: installs what is missing, builds every part, starts the services and stops them on exit.
+prepare() {
+  install_missing || exit 1
+  dotnet build PracticeManagement.slnx -nologo -v q || exit 1
+  start_services || { stop_services; exit 1; }
+  trap stop_services EXIT
+  export MONO_IOMAP=all
+}
 stop_services() {
   for f in "$RUN"/*.pid; do [[ -f $f ]] && kill "$(cat "$f")" 2>/dev/null; done
   for _ in $(seq 100); do [[ -f $RUN/mariadb.pid ]] && kill -0 "$(cat "$RUN/mariadb.pid")" 2>/dev/null || break; sleep 0.1; done

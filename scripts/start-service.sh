@@ -4,9 +4,5 @@
 set -u
 cd "$(dirname "$0")/.."
 . scripts/services.sh
-install_missing || exit 1
-dotnet build PracticeManagement.slnx -nologo -v q || exit 1
-start_services || { stop_services; exit 1; }
-trap stop_services EXIT
-export MONO_IOMAP=all
+prepare
 mono-service --no-daemon -l:"$RUN/ZeroTouchService.lock" 006_ZeroTouchPaymentService/src/bin/Debug/ZeroTouchPaymentService.exe

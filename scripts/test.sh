@@ -4,12 +4,8 @@
 set -u
 cd "$(dirname "$0")/.."
 . scripts/services.sh
-install_missing || exit 1
-dotnet build PracticeManagement.slnx -nologo -v q || exit 1
-start_services || { stop_services; exit 1; }
-trap stop_services EXIT
-export MONO_IOMAP=all
-runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+prepare
+runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 passed=0; failed=0
 for dll in tests/*/bin/Debug/*Tests.dll; do
   out=$(mono "$runner" "$dll" 2>&1); echo "$out"

@@ -68,6 +68,7 @@ Public Class ZTPService
 
     Protected Overrides Sub OnStop()
         CloseUdp()
+        PubnubSl.StopAll()
         _passTimer?.Dispose()
         _passTimer = Nothing
         WriteToFileLog("ZTPService - OnStop", {"Stopped"})

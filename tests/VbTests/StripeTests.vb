@@ -1,5 +1,6 @@
 ' StripeResponseMonitor (006) against the stand-ins of stubs/Checkout (Stripe API, PubNub, short-URL Lambda), the
 ' database and UDP. One monitor for the class: each checkout result is published once and handled once.
+<Collection("ZeroTouch")>
 Public Class StripeTests
     Private Shared ReadOnly Events As New List(Of Udp.SlEventArgs)
     Private Shared ReadOnly Monitor As ZeroTouchPaymentService.StripeResponseMonitor

@@ -1,5 +1,16 @@
 Namespace Global.PubnubSl
     ''' <summary>
+    ''' StopAll, when the service stops, ends every subscription started before it.
+    ''' </summary>
+    Public Module Subscriptions
+        Friend Generation As Integer
+
+        Public Sub StopAll()
+            Threading.Interlocked.Increment(Generation)
+        End Sub
+    End Module
+
+    ''' <summary>
     ''' Receives the messages published on T's channel (named after T) from then on, by long-polling
     ''' the PubNub subscribe address (appSettings "PubNubAddress") on a background thread that ends
     ''' with the service.
@@ -18,14 +29,16 @@ Namespace Global.PubnubSl
             End Try
             ' The long poll holds a connection all the time: one more for this address, so other calls don't wait on it.
             Net.ServicePointManager.FindServicePoint(New Uri(url)).ConnectionLimit += 1
-            Dim listener As New Threading.Thread(Sub() Listen(url, timetoken)) With {.IsBackground = True}
+            Dim generation = Subscriptions.Generation
+            Dim listener As New Threading.Thread(Sub() Listen(url, timetoken, generation)) With {.IsBackground = True}
             listener.Start()
         End Sub
 
-        Private Sub Listen(url As String, timetoken As Long)
-            Do
+        Private Sub Listen(url As String, timetoken As Long, generation As Integer)
+            Do While generation = Subscriptions.Generation
                 Try
                     Dim answer = Poll($"{url}?t={timetoken}")
+                    If generation <> Subscriptions.Generation Then Return
                     timetoken = answer("t")
                     For Each message In answer("m")
                         RaiseEvent MessageReceived(message.ToObject(Of T)())
