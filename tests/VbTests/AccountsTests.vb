@@ -1,15 +1,5 @@
 ' Jobs of 001 (Accounts) on the database of App.config "Sldb"; each test works on its own new patient ids.
 Public Class AccountsTests
-    Private Shared Sub Exec(sql As String, ParamArray values As Object())
-        Using con As New SqlConnection(DAL.Properties.NormevoConnectionString), cmd As New SqlCommand(sql, con)
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            con.Open()
-            cmd.ExecuteNonQuery()
-        End Using
-    End Sub
-
     Private Shared Function NewProduct(type As String, Optional price As Decimal = 0, Optional gst As Boolean = False) As Guid
         Dim id = Guid.NewGuid
         Exec("INSERT INTO Products (ProductID, ProductType, SalePrice, GST) VALUES (@p0, @p1, @p2, @p3)", id, type, price, gst)

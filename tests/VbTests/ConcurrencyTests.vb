@@ -4,16 +4,6 @@ Public Class ConcurrencyTests
 
     Private Shared ReadOnly Cs As String = ConfigurationManager.ConnectionStrings("Sldb").ConnectionString
 
-    Private Shared Sub Exec(sql As String, ParamArray values As Object())
-        Using con As New SqlConnection(Cs), cmd As New SqlCommand(sql, con)
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            con.Open()
-            cmd.ExecuteNonQuery()
-        End Using
-    End Sub
-
     ''' <summary>A table's row (key, a, b) read by an adapter whose RowUpdated handler calls clsConcurrency.</summary>
     Private Class Conflict
         Public ReadOnly Ds As New DataSet, Da As SqlDataAdapter, Table As String, Cols As String(), Id As Guid = Guid.NewGuid
