@@ -23,7 +23,7 @@ Public Class AllocatePayment
             .ParentID = Patient.ParentID
             .Date = Now
             .Amount = Amount
-            .PaymentMethodID = DAL.PaymentMethod.GetOne("Method = @method", Nothing, New System.Data.SqlClient.SqlParameter("@method", "Credit Card")).PaymentMethodID
+            .PaymentMethodID = DAL.PaymentMethod.GetOneByMethodName(DAL.PaymentMethod.Methods.CreditCard).PaymentMethodID
             .BankAccountID = BankAccountId
             .CreditCardNumber = Last4
             .CreditCardExpiry = CardExpiry

@@ -102,7 +102,7 @@ Friend Module ZtPayments
     Private Sub RecordPayment(ntp As DAL.Models.NeedsToPay, res As PaymentProviders.GatewayResponse)
         Dim pay As New DAL.Models.Payment With {
             .PaymentID = Guid.NewGuid(), .ParentID = ntp.ParentID, .Date = Now, .Amount = ntp.Amount,
-            .PaymentMethodID = DAL.PaymentMethod.GetOne("Method = @method", Nothing, New SqlParameter("@method", "Credit Card")).PaymentMethodID,
+            .PaymentMethodID = DAL.PaymentMethod.GetOneByMethodName(DAL.PaymentMethod.Methods.CreditCard).PaymentMethodID,
             .BankAccountID = ntp.ZTPaymentAccount, .NeedsToPayID = ntp.NeedsToPayID, .CreditCardName = ntp.CCHolderName,
             .CreditCardExpiry = CardExpiry(ntp), .CreditCardNumber = ntp.CCNumber, .ReceiptNumber = res.ReceiptNumber,
             .ZTMachineName = Environment.MachineName}

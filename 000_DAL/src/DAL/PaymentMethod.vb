@@ -9,6 +9,7 @@ Namespace DAL
         Public Enum Methods
             PrepaidCredit
             WriteOff
+            CreditCard
         End Enum
 
         Public Property PaymentMethodID As Guid
@@ -17,7 +18,8 @@ Namespace DAL
         Public Shared Function MethodName(m As Methods) As String
             Select Case m
                 Case Methods.PrepaidCredit : Return "Pre-Paid Credit"
-                Case Else : Return "Write Off"
+                Case Methods.WriteOff : Return "Write Off"
+                Case Else : Return "Credit Card"
             End Select
         End Function
 

@@ -27,9 +27,7 @@ Namespace EmailSms
             Dim [to] As Net.Mail.MailAddress
             Try
                 [to] = New Net.Mail.MailAddress(address)
-            Catch ex As FormatException
-                Throw New Exception($"Patient Email is not valid: '{address}' (patient {PatientId})", ex)
-            Catch ex As ArgumentException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is ArgumentException
                 Throw New Exception($"Patient Email is not valid: '{address}' (patient {PatientId})", ex)
             End Try
             Send([to], emailType, source, userId)
