@@ -241,7 +241,7 @@ namespace CreditCard
                 string yearStr = year.ToString();
                 string[] formats = { "yy", "yyyy" };
                 DateTime t = DateTime.ParseExact(s: yearStr, formats: formats, provider: CultureInfo.InvariantCulture, style: DateTimeStyles.None);
-                ExpiryYear = yearStr.Length > 2 ? t.Year : t.Year % 100; // "yy" alone could read 19yy; two digits are 20yy below
+                ExpiryYear = yearStr.Length > 2 ? t.Year : t.Year % 100;
             }
 
 

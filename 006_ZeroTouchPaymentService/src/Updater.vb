@@ -10,8 +10,8 @@ Public Class Updater
   Private Const ZtLocalName As String = "ZTSetup.msi"
   Private Const ZtUpdaterName As String = "ZTUpdater1.exe"
   Private Const CheckIntervalHours As Single = 4.0F
-  Private ReadOnly _ztVersionUri As New Uri(If(System.Configuration.ConfigurationManager.AppSettings("ZTVersionURI"), "https://downloads.example/install/ZTVersion.txt"))
-  Private ReadOnly _ztUpdateUri As New Uri(If(System.Configuration.ConfigurationManager.AppSettings("ZTUpdateURI"), "https://downloads.example/install/ZTSetup.msi"))
+  Private ReadOnly _ztVersionUri As New Uri(If(ConfigurationManager.AppSettings("ZTVersionURI"), "https://downloads.example/install/ZTVersion.txt"))
+  Private ReadOnly _ztUpdateUri As New Uri(If(ConfigurationManager.AppSettings("ZTUpdateURI"), "https://downloads.example/install/ZTSetup.msi"))
   Private WithEvents DownloadWc As New WebClient()
   Private WithEvents VersionCheckWc As New WebClient()
   Private ReadOnly oTimer As Timer

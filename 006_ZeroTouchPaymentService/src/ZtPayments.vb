@@ -142,6 +142,7 @@ Friend Module ZtPayments
     Private Function CardExpiry(ntp As DAL.Models.NeedsToPay) As Date
         Dim month = CleanNumberInteger(ntp.CCExpiryMonth), year = CleanNumberInteger(ntp.CCExpiryYear)
         If month < 1 OrElse month > 12 OrElse year < 1 Then Return Date.MinValue
+        If year < 100 Then year += 2000
         Return New Date(year, month, 1).AddMonths(1).AddDays(-1)
     End Function
 End Module

@@ -1,6 +1,6 @@
 // Stand-in for the Stripe API as Stripe.net calls it from StripeSl.PaymentMethod: GET /v1/setup_intents/{id},
-// GET /v1/payment_intents/{id} (expand[]=payment_method and latest_charge), GET /v1/payment_methods/{id}, and
-// GET /v1/charges/{id}. Objects are kept per secret key (Authorization: Bearer), as Stripe keeps them per account.
+// GET /v1/payment_intents/{id} (expand[]=payment_method and latest_charge) and GET /v1/payment_methods/{id}.
+// Objects are kept per secret key (Authorization: Bearer), as Stripe keeps them per account.
 // A test or a person makes them with POST /standin/{setup_intents|payment_intents|payment_methods} and a JSON body,
 // under the same key; the answer is the object as kept, with its new id:
 //   a nested "payment_method" object is kept as a payment method of its own and replaced by its id;
@@ -24,7 +24,7 @@ static class Stripe
         if (!auth.StartsWith("Bearer ") || auth.Length == 7) return Program.Error(401, "No API key provided");
         var key = auth.Substring(7);
         var p = Program.PathParts(req);
-        if (p.Length < 2 || !Prefixes.ContainsKey(p[1])) return Program.Error(404, "Unrecognized request URL");
+        if (p.Length < 2 || !Prefixes.ContainsKey(p[1]) || p[1] == "charges") return Program.Error(404, "Unrecognized request URL");
         lock (Objects)
         {
             if (req.HttpMethod == "POST" && p.Length == 2 && p[0] == "standin")

@@ -1,6 +1,6 @@
 // Stand-in for the SMTP servers that EmailSms sends emails and SMS through (the SmtpServers rows).
 // Usage: SmtpSink.exe PORT FOLDER. Listens on 127.0.0.1:PORT, speaks plain SMTP (HELO/EHLO, MAIL, RCPT,
-// DATA, RSET, NOOP, QUIT; AUTH is accepted but not checked) and keeps each message it receives as
+// DATA, RSET, NOOP, QUIT) and keeps each message it receives as
 // FOLDER/<n>.eml: "X-Rcpt-To:" lines with the envelope recipients, then the message as sent.
 using System;
 using System.Collections.Generic;
@@ -61,7 +61,6 @@ class Program
                         break;
                     case "RSET": rcpt.Clear(); writer.WriteLine("250 OK"); break;
                     case "NOOP": writer.WriteLine("250 OK"); break;
-                    case "AUTH": writer.WriteLine("235 accepted"); break;
                     case "QUIT": writer.WriteLine("221 bye"); return;
                     default: writer.WriteLine("500 unknown command"); break;
                 }

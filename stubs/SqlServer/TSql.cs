@@ -1,5 +1,8 @@
-// Part of the SQL Server stand-in: rewrites the T-SQL the project sends into MariaDB SQL
-// (only the forms listed in shared/DESIGN.md, plus the few Entity Framework 6 and SqlClient send).
+// Part of the SQL Server stand-in: rewrites the T-SQL the project sends into MariaDB SQL. It handles
+// [brackets] and dbo., N'..' literals, TOP (n), getdate(), SELECT .. INTO, BEGIN TRAN/COMMIT/ROLLBACK,
+// the IF OBJECT_ID .. DROP TABLE and IF NOT EXISTS .. CREATE TABLE / ALTER TABLE ADD guards, the column
+// types of the schema, SqlClient's SET options, and what Entity Framework 6 asks (serverproperty,
+// sys.databases, DELETE without FROM).
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -49,8 +52,7 @@ namespace SqlServerStandIn
             if (ct.Success)
             {
                 int end = ScopeEnd(s, ct.Length);
-                s = s.Substring(0, ct.Length) + string.Join(",", SplitTop(s.Substring(ct.Length, end - ct.Length)).Select(ColDef)) + Regex.Replace(s.Substring(end), @"\b(TEXTIMAGE_)?ON\s+\[PRIMARY\]", "", I);
-                s = Regex.Replace(s, @"\b(NON)?CLUSTERED\b|\bWITH\s*\(\s*PAD_INDEX[^)]*\)", "", I);
+                s = s.Substring(0, ct.Length) + string.Join(",", SplitTop(s.Substring(ct.Length, end - ct.Length)).Select(ColDef)) + s.Substring(end);
             }
             var at = Regex.Match(s, @"^ALTER\s+TABLE\s+\S+\s+ADD\s+(COLUMN\s+IF\s+NOT\s+EXISTS\s+)?", I);
             if (at.Success) s = at.Value + string.Join(",", SplitTop(s.Substring(at.Length)).Select(ColDef));
@@ -68,9 +70,6 @@ namespace SqlServerStandIn
                 s = s.Remove(top.Index, top.Length);
             }
             s = Regex.Replace(s, @"\bgetdate\s*\(\s*\)", "now(3)", I);
-            s = Regex.Replace(s, @"\bisnull\s*\(", "ifnull(", I);
-            s = Regex.Replace(s, @"\bscope_identity\s*\(\s*\)", "last_insert_id()", I);
-            s = Regex.Replace(s, @"\bnewid\s*\(\s*\)", "uuid()", I);
             // Entity Framework asks for the engine edition (3 = on premises) and whether the database exists.
             s = Regex.Replace(s, @"\bserverproperty\s*\(\s*" + Lit + @"\s*\)", "3", I);
             s = Regex.Replace(s, @"\bsys\.databases\b", "(SELECT schema_name AS name FROM information_schema.schemata) AS sys_databases", I);
@@ -106,11 +105,9 @@ namespace SqlServerStandIn
             if (!m.Success || Regex.IsMatch(m.Groups[1].Value, @"^\s*(CONSTRAINT|PRIMARY|UNIQUE|KEY|INDEX|FOREIGN|CHECK)\b", I)) return def;
             string t = m.Groups[2].Value.Replace("[", "").Replace("]", "").ToLowerInvariant().Replace(" ", "");
             t = t == "uniqueidentifier" ? "CHAR(36)" : t == "bit" ? "BOOLEAN" : t == "float" ? "DOUBLE" : t == "real" ? "FLOAT"
-              : t == "tinyint" ? "TINYINT UNSIGNED" : t == "money" ? "DECIMAL(19,4)" : t == "smallmoney" ? "DECIMAL(10,4)" : t == "datetime" || t == "smalldatetime" ? "DATETIME(3)"
-              : t.StartsWith("datetime2") ? "DATETIME(6)" : t == "image" || t == "varbinary(max)" ? "LONGBLOB"
-              : t == "text" || t == "ntext" || t.EndsWith("varchar(max)") ? "LONGTEXT" : Regex.Replace(t, @"^n(var)?char\b", "$1char");
-            string rest = Regex.Replace(m.Groups[3].Value, @"\bIDENTITY\s*(\(\s*\d+\s*,\s*\d+\s*\))?", "AUTO_INCREMENT", I);
-            return m.Groups[1].Value + t + Regex.Replace(rest, @"\bROWGUIDCOL\b", "", I);
+              : t == "tinyint" ? "TINYINT UNSIGNED" : t == "datetime" ? "DATETIME(3)" : t == "varbinary(max)" ? "LONGBLOB"
+              : t.EndsWith("varchar(max)") ? "LONGTEXT" : Regex.Replace(t, @"^n(var)?char\b", "$1char");
+            return m.Groups[1].Value + t + m.Groups[3].Value;
         }
     }
 }

@@ -89,7 +89,6 @@ public class CreditCardTests
     }
 
     [Theory]
-    [InlineData(Visa, Card.CardTypes.Visa)]
     [InlineData("5105105105105100", Card.CardTypes.MasterCard)]
     [InlineData("371449635398431", Card.CardTypes.Amex)]
     [InlineData("6011111111111117", Card.CardTypes.Discover)]

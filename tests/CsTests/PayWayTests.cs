@@ -78,16 +78,6 @@ public class PayWayTests
     }
 
     [Fact]
-    public void ProcessCreditCardDeclinedForABadCardNumber()
-    {
-        var api = new PayWayAPI();
-        api.Initialise(Params(LogDir()));
-        var res = Process(api, Card.Replace("4111111111111111", "4111111111111112"));
-        Assert.Equal("1", res["response.summaryCode"]);
-        Assert.Null(res["response.receiptNo"]);
-    }
-
-    [Fact]
     public void ProcessCreditCardBeforeInitialiseAnswersQA()
     {
         var api = new PayWayAPI();

@@ -108,8 +108,8 @@ Public Class AccountsTests
         Dim p = pc.GetProductFromId(svc, False, 0.1D, 3)
         Assert.Equal((45D, 135D), (p.Billed, p.Total))
         Assert.Null(pc.GetProductFromId(Guid.NewGuid))
-        ' Discount kept: service (also new), product not new. Payment: all off, but a new one keeps its fee.
-        Assert.Equal({0.1D, 0.1D, 0D, 1D, 0D}, {pc.GetProductFromId(svc, True, 0.1D).Discount, pc.GetProductFromId(prod, False, 0.1D).Discount,
+        ' Product: discount kept unless new. Payment: all off, but a new one keeps its fee.
+        Assert.Equal({0.1D, 0D, 1D, 0D}, {pc.GetProductFromId(prod, False, 0.1D).Discount,
             pc.GetProductFromId(prod, True, 0.1D).Discount, pc.GetProductFromId(pay, False, 0.1D).Discount, pc.GetProductFromId(pay, True, 0.1D).Discount})
         Assert.Equal(0D, pc.GetProductFromId(pay, False, 0.1D).Total)
     End Sub

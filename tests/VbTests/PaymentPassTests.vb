@@ -33,10 +33,11 @@ Public Class PaymentPassTests
 
     <Fact>
     Public Sub Approved_PaymentJunctionsAndLedgersAgree()
-        ' The card is stored encrypted: an 8-byte IV and the 3DES ciphertext, under App.config's CardKey.
+        ' The card is stored encrypted: an 8-byte IV and the 3DES ciphertext, under the service's shipped CardKey.
+        Dim service = ConfigurationManager.OpenExeConfiguration(GetType(ZeroTouchPaymentService.ZTPService).Assembly.Location)
         Dim plain = Text.Encoding.UTF8.GetBytes("4111111111111111"), encrypted As String
         Using des = Security.Cryptography.TripleDES.Create()
-            des.Key = Convert.FromBase64String(ConfigurationManager.AppSettings("CardKey"))
+            des.Key = Convert.FromBase64String(service.AppSettings.Settings("CardKey").Value)
             encrypted = Convert.ToBase64String(des.IV.Concat(des.CreateEncryptor().TransformFinalBlock(plain, 0, plain.Length)).ToArray())
         End Using
         Dim ntp = NewNtp(encrypted)
@@ -51,6 +52,19 @@ Public Class PaymentPassTests
         Assert.False(String.IsNullOrEmpty(ntp.ReceiptNumber))
         Assert.Equal(ntp.ReceiptNumber, pay.ReceiptNumber)
         Assert.All(DAL.Models.Ledger.GetList("NeedsToPayID = @id", Nothing, New SqlParameter("@id", ntp.NeedsToPayID)), Sub(l) Assert.True(l.Paid AndAlso l.PaidAmount = l.Total))
+    End Sub
+
+    <Fact>
+    Public Sub ATwoDigitExpiryYearIsThisCentury()
+        Dim due = NewNtp("4111111111111111"), later = NewNtp("4111111111111111")
+        later.PaymentDate = Today.AddDays(7)
+        For Each ntp In {due, later}
+            ntp.CCExpiryMonth = "02" : ntp.CCExpiryYear = "29"
+            ntp.Save()
+        Next
+        _svc.CheckForItemsToProcess(Nothing)
+        Assert.Equal(New Date(2029, 2, 28), DAL.Models.Payment.GetOne("NeedsToPayID = @id", Nothing, New SqlParameter("@id", due.NeedsToPayID)).CreditCardExpiry)
+        Assert.False(Reload(later).ExpiryWarningSent)
     End Sub
 
     <Fact>

@@ -92,9 +92,12 @@ Public Class UpdaterTests
 
     <Fact>
     Public Sub ClockWithinAcceptableDiffAsksForNothing()
-        Dim before = Resyncs()
+        ' A failed exchange with the time server is reported, not thrown: nothing may reach the error log.
+        Dim before = Resyncs(), log = ZeroTouchPaymentService.ErrorSender.LogFile, length = Function() If(IO.File.Exists(log), New IO.FileInfo(log).Length, 0)
+        Dim logged = length()
         TimeCheck.BackgroundCheck.CheckAndFix(TimeSpan.FromMinutes(5))
         Assert.Equal(before, Resyncs())
+        Assert.Equal(logged, length())
     End Sub
 
     <Fact>

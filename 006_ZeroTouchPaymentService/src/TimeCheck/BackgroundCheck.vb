@@ -8,7 +8,7 @@ Namespace Global.TimeCheck
         Public Sub CheckAndFix(acceptableDiff As TimeSpan)
             Try
                 If ClockOffset().Duration() <= acceptableDiff Then Return
-                Dim command = If(System.Configuration.ConfigurationManager.AppSettings("TimeResyncCommand"), "w32tm /resync").Trim().Split({" "c}, 2)
+                Dim command = If(ConfigurationManager.AppSettings("TimeResyncCommand"), "w32tm /resync").Trim().Split({" "c}, 2)
                 Using p = Process.Start(New ProcessStartInfo(command(0), If(command.Length > 1, command(1), "")) With {.UseShellExecute = False, .CreateNoWindow = True})
                     p.WaitForExit(60000)
                 End Using
@@ -20,7 +20,7 @@ Namespace Global.TimeCheck
 
         ''' <summary>The time server's clock minus this machine's.</summary>
         Private Function ClockOffset() As TimeSpan
-            Dim server = If(System.Configuration.ConfigurationManager.AppSettings("TimeServer"), "time.nist.gov:123").Split(":"c)
+            Dim server = If(ConfigurationManager.AppSettings("TimeServer"), "time.nist.gov:123").Split(":"c)
             Using udp As New Net.Sockets.UdpClient()
                 udp.Client.ReceiveTimeout = 5000
                 udp.Connect(server(0), If(server.Length > 1, CInt(server(1)), 123))
