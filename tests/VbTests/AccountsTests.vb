@@ -2,7 +2,7 @@
 Public Class AccountsTests
     Private Shared Function NewProduct(type As String, Optional price As Decimal = 0, Optional gst As Boolean = False) As Guid
         Dim id = Guid.NewGuid
-        Exec("INSERT INTO Products (ProductID, ProductType, SalePrice, GST) VALUES (@p0, @p1, @p2, @p3)", id, type, price, gst)
+        Sql("INSERT INTO Products (ProductID, ProductType, SalePrice, GST) VALUES (@p0, @p1, @p2, @p3)", id, type, price, gst)
         Return id
     End Function
 
@@ -67,7 +67,7 @@ Public Class AccountsTests
         Dim f1 = Guid.NewGuid, f2 = Guid.NewGuid, pcp = Guid.NewGuid, pt = NewPatient(f1), svc = NewProduct("Service")
         Dim l1 = NewLedger(pt, pcp, svc, 100, 2, f1), l2 = NewLedger(pt, pcp, svc, 50, 1, f1)
         Dim big = Pay(l1, 30, amount:=100), small = Pay(l2, 30, amount:=20)
-        Exec("INSERT INTO NeedsToPay (NeedsToPayID, PatientID, ParentID) VALUES (@p0, @p1, @p2)", Guid.NewGuid, pt, f1)
+        Sql("INSERT INTO NeedsToPay (NeedsToPayID, PatientID, ParentID) VALUES (@p0, @p1, @p2)", Guid.NewGuid, pt, f1)
         Accounts.PatientAccount.ChangeFamily(pt, f2)
         Assert.Equal(70D, DAL.Models.Payment.GetOneById(big.PaymentID).Amount)
         Assert.Null(DAL.Models.Payment.GetOneById(small.PaymentID))

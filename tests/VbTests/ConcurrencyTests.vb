@@ -11,7 +11,7 @@ Public Class ConcurrencyTests
 
         Public Sub New(table As String, ParamArray cols As String())
             Me.Table = table : Me.Cols = cols
-            Exec($"INSERT INTO {table} ({cols(0)}, {cols(1)}, {cols(2)}) VALUES (@p0, @p1, @p2)", Id, Guid.NewGuid, Guid.NewGuid)
+            Sql($"INSERT INTO {table} ({cols(0)}, {cols(1)}, {cols(2)}) VALUES (@p0, @p1, @p2)", Id, Guid.NewGuid, Guid.NewGuid)
             Da = New SqlDataAdapter($"SELECT {String.Join(", ", cols)} FROM {table} WHERE {cols(0)} = @id", Cs)
             Da.SelectCommand.Parameters.AddWithValue("@id", Id)
             Dim builder As New SqlCommandBuilder(Da)
@@ -54,7 +54,7 @@ Public Class ConcurrencyTests
     Public Sub ConcurrencyUpdateMergesTheDatabaseChangesAndWritesTheRow()
         Dim c As New Conflict("Arrivals", "ArrivalID", "PatientID", "ParentID")
         Dim dbPatient As Guid = Guid.NewGuid, dbParent As Guid = Guid.NewGuid, memoryPatient As Guid = Guid.NewGuid
-        Exec("UPDATE Arrivals SET PatientID = @p0, ParentID = @p1 WHERE ArrivalID = @p2", dbPatient, dbParent, c.Id)
+        Sql("UPDATE Arrivals SET PatientID = @p0, ParentID = @p1 WHERE ArrivalID = @p2", dbPatient, dbParent, c.Id)
         c.Row("PatientID") = memoryPatient
         c.Da.Update(c.Ds, c.Table)
         Assert.Equal(memoryPatient, c.DbRow()("PatientID"))  ' changed in memory: keeps its value
@@ -66,7 +66,7 @@ Public Class ConcurrencyTests
     <InlineData("Arrivals", "ArrivalID", False)>
     Public Sub ConcurrencyUpdateReinsertsARowDeletedMeanwhileExceptInArrivals(table As String, key As String, reinserted As Boolean)
         Dim c As New Conflict(table, key, "PatientID", "ParentID")
-        Exec($"DELETE FROM {table} WHERE {key} = @p0", c.Id)
+        Sql($"DELETE FROM {table} WHERE {key} = @p0", c.Id)
         Dim memoryParent As Guid = Guid.NewGuid
         c.Row("ParentID") = memoryParent
         c.Da.Update(c.Ds, c.Table)
@@ -84,7 +84,7 @@ Public Class ConcurrencyTests
     <InlineData(True)>
     Public Sub ConcurrencyDeleteRemovesTheRowWhetherChangedOrAlreadyGone(alreadyGone As Boolean)
         Dim c As New Conflict("Arrivals", "ArrivalID", "PatientID", "ParentID")
-        Exec(If(alreadyGone, "DELETE FROM Arrivals WHERE ArrivalID = @p0", "UPDATE Arrivals SET ParentID = @p1 WHERE ArrivalID = @p0"), c.Id, Guid.NewGuid)
+        Sql(If(alreadyGone, "DELETE FROM Arrivals WHERE ArrivalID = @p0", "UPDATE Arrivals SET ParentID = @p1 WHERE ArrivalID = @p0"), c.Id, Guid.NewGuid)
         c.Row.Delete()
         c.Da.Update(c.Ds, c.Table)
         Assert.Null(c.DbRow())
@@ -93,7 +93,7 @@ Public Class ConcurrencyTests
     <Fact>
     Public Sub UnhandledReportsTheConflictToTheLog()
         Dim c As New Conflict("Arrivals", "ArrivalID", "PatientID", "ParentID") With {.Unhandled = True}
-        Exec("UPDATE Arrivals SET ParentID = @p0 WHERE ArrivalID = @p1", Guid.NewGuid, c.Id)
+        Sql("UPDATE Arrivals SET ParentID = @p0 WHERE ArrivalID = @p1", Guid.NewGuid, c.Id)
         c.Row("PatientID") = Guid.NewGuid
         Assert.Throws(Of DBConcurrencyException)(Sub() c.Da.Update(c.Ds, c.Table)) ' reported only, not mended
         Dim report As String = Log()

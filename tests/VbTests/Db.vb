@@ -1,12 +1,12 @@
-' Shared by the database tests: runs one statement with its values as parameters @p0, @p1, ...
+' Shared by the database tests: runs one statement with its values as parameters @p0, @p1, ... and returns its first value.
 Friend Module Db
-    Friend Sub Exec(sql As String, ParamArray values As Object())
-        Using con As New SqlConnection(ConfigurationManager.ConnectionStrings("Sldb").ConnectionString), cmd As New SqlCommand(sql, con)
+    Friend Function Sql(text As String, ParamArray values As Object()) As Object
+        Using con As New SqlConnection(ConfigurationManager.ConnectionStrings("Sldb").ConnectionString), cmd As New SqlCommand(text, con)
             For i = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))
             Next
             con.Open()
-            cmd.ExecuteNonQuery()
+            Return cmd.ExecuteScalar()
         End Using
-    End Sub
+    End Function
 End Module

@@ -74,7 +74,7 @@ Public Class PaymentPassTests
         ntp = Reload(ntp)
         Assert.Equal({"Declined", "1"}, {ntp.Status, ntp.NoOfAttempts.ToString()})
         Assert.Null(DAL.Models.Payment.GetOne("NeedsToPayID = @id", Nothing, New SqlParameter("@id", ntp.NeedsToPayID)))
-        Assert.Equal(1, CInt(ServiceTests.Sql("SELECT COUNT(*) FROM EmailSmsItems WHERE PatientID = @p0 AND Subject LIKE '%was declined by the bank'", ntp.PatientID)))
+        Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM EmailSmsItems WHERE PatientID = @p0 AND Subject LIKE '%was declined by the bank'", ntp.PatientID)))
     End Sub
 
     <Fact>
@@ -88,13 +88,13 @@ Public Class PaymentPassTests
     Public Sub Memberships_DueOnesBecomeNeedsToPayAndInvalidOnesAreReportedNotCharged()
         Dim good = Guid.NewGuid, bad = Guid.NewGuid, log = ZeroTouchPaymentService.ErrorSender.LogFile, length = If(IO.File.Exists(log), New IO.FileInfo(log).Length, 0)
         For Each p In {(good, 30D), (bad, 0D)}
-            ServiceTests.Sql("INSERT INTO Patients (PatientID, ZTPaymentAccount, MembershipFee, MembershipFrequency, MembershipNextPayDate, OffProgramCreditCardName, OffProgramCreditCardNumber, OffProgramCreditCardExpiryMonth, OffProgramCreditCardExpiryYear) " &
+            Sql("INSERT INTO Patients (PatientID, ZTPaymentAccount, MembershipFee, MembershipFrequency, MembershipNextPayDate, OffProgramCreditCardName, OffProgramCreditCardNumber, OffProgramCreditCardExpiryMonth, OffProgramCreditCardExpiryYear) " &
                              "VALUES (@p0, @p1, @p2, 'Monthly', @p3, 'Pat Smith', '4111111111111111', '11', 2099)", p.Item1, Guid.NewGuid, p.Item2, Today)
         Next
         _svc.CheckForItemsToProcess(Nothing)
         Dim ntps = DAL.Models.NeedsToPay.GetList("PatientID IN (@g, @b)", Nothing, New SqlParameter("@g", good), New SqlParameter("@b", bad))
         Assert.Equal({(good, 30D, "Success")}, ntps.Select(Function(n) (n.PatientID, n.Amount, n.Status)))
-        Assert.Equal(Today.AddMonths(1), CDate(ServiceTests.Sql("SELECT MembershipNextPayDate FROM Patients WHERE PatientID = @p0", good)))
+        Assert.Equal(Today.AddMonths(1), CDate(Sql("SELECT MembershipNextPayDate FROM Patients WHERE PatientID = @p0", good)))
         Assert.Contains($"PatientID: {bad}{Environment.NewLine}Membership fee is 0", IO.File.ReadAllText(log).Substring(CInt(length)))
     End Sub
 
@@ -115,7 +115,7 @@ Public Class PaymentPassTests
         _svc.CheckForItemsToProcess(Nothing)
         _svc.CheckForItemsToProcess(Nothing)
         Assert.True(Reload(ntp).ExpiryWarningSent)
-        Assert.Equal(1, CInt(ServiceTests.Sql("SELECT COUNT(*) FROM EmailSmsItems WHERE PatientID = @p0 AND Subject LIKE '%expiring soon'", ntp.PatientID)))
+        Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM EmailSmsItems WHERE PatientID = @p0 AND Subject LIKE '%expiring soon'", ntp.PatientID)))
     End Sub
 
     <Fact>

@@ -6,16 +6,6 @@ End Class
 
 <Collection("ZeroTouch")>
 Public Class ServiceTests
-    Friend Shared Function Sql(text As String, ParamArray values As Object()) As Object
-        Using con As New SqlConnection(DAL.Properties.NormevoConnectionString), cmd As New SqlCommand(text, con)
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            con.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     Friend Shared Sub Run(svc As ZeroTouchPaymentService.ZTPService, method As String)
         Try
             GetType(ZeroTouchPaymentService.ZTPService).GetMethod(method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
