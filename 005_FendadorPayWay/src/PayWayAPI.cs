@@ -326,11 +326,14 @@ namespace Fendador.PayWay
 
 				// digitally sign the request
 				RSACryptoServiceProvider.UseMachineKeyStore = true;
-				RSACryptoServiceProvider rsaProvider = new RSACryptoServiceProvider(myKeyLength);
-
-				rsaProvider.ImportParameters(myKey);
-				byte[] messageDigest = new SHA1CryptoServiceProvider().ComputeHash(requestBody);
-				byte[] encryptedMessageDigest = rsaProvider.Encrypt(messageDigest, false);
+				byte[] encryptedMessageDigest;
+				using (RSACryptoServiceProvider rsaProvider = new RSACryptoServiceProvider(myKeyLength))
+				using (SHA1CryptoServiceProvider sha1 = new SHA1CryptoServiceProvider())
+				{
+					rsaProvider.ImportParameters(myKey);
+					byte[] messageDigest = sha1.ComputeHash(requestBody);
+					encryptedMessageDigest = rsaProvider.Encrypt(messageDigest, false);
+				}
 				int offset = 0;
 				if (encryptedMessageDigest.Length % 2 != 0 && encryptedMessageDigest[0] == 0)
 					offset = 1;
@@ -458,7 +461,7 @@ namespace Fendador.PayWay
 			} 
 			else 
 			{
-				result = cardNumber;
+				result = "..." + cardNumber.Substring(Math.Max(cardNumber.Length - 3, 0));
 			}
 			return result;
 		}

@@ -102,10 +102,12 @@ public class PayWayTests
         var api = new PayWayAPI();
         api.Initialise(Params(log));
         Process(api, Card);
+        Process(api, Card.Replace("4111111111111111", "4222222222222"));
         var text = File.ReadAllText(Directory.GetFiles(log, "ccapi*.log")[0]);
         foreach (var masked in new[] { "card.PAN=411111...111;", "card.CVN=***;", "card.expiryMonth=**;", "card.expiryYear=****;", "customer.password=******;" })
             Assert.Contains(masked, text);
         Assert.DoesNotContain("secret", text);
         Assert.DoesNotContain("4111111111111111", text);
+        Assert.DoesNotContain("4222222222222", text);
     }
 }
