@@ -21,12 +21,12 @@ Public Class PatientAccount
                               Dim ledgerPayments As List(Of LedgerPaymentJunction) = LedgerPaymentJunction.GetListByLedgerId(l.LedgerID, Nothing)
                               Dim totalPaid As Decimal = ledgerPayments.Sum(Function(lpj As LedgerPaymentJunction) lpj.PaidAmount)
                               With l
-                                  ' For payment ledgers, Total is reduced by the amount paid
-                                  ' before Paid is worked out. For example, Total 100 with
-                                  ' junctions summing 40 becomes Total 60, PaidAmount 40, not
-                                  ' paid.
+                                  ' For payment ledgers, Total is reduced by the amount paid that
+                                  ' the stored PaidAmount doesn't hold yet, before Paid is worked
+                                  ' out. For example, Total 100 with junctions summing 40 becomes
+                                  ' Total 60, PaidAmount 40, not paid, and stays so when run again.
                                   If l.IsPayment Then
-                                      .Total -= totalPaid
+                                      .Total -= totalPaid - .PaidAmount
                                   End If
                                   .PaidAmount = totalPaid
                                   ' Overpayment also counts as paid, and a ledger with Total 0 and

@@ -36,6 +36,7 @@ Public Class WriteOff
             .Date = writeOffDate
             .ParentID = parentId
             .PaymentMethodID = DAL.PaymentMethod.GetOneByMethodName(DAL.PaymentMethod.Methods.WriteOff).PaymentMethodID
+            .BankAccountID = bankAccountId
             ' Saved before the junction so its PaymentID can be linked.
             .Save(True)
         End With

@@ -55,7 +55,7 @@ Public Class AccountsTests
         Pay(payment, 40)
         Dim dt As New DataTable
         dt.Columns.Add("LedgerID", GetType(Guid))
-        dt.Rows.Add(charge.LedgerID) : dt.Rows.Add(payment.LedgerID)
+        dt.Rows.Add(charge.LedgerID) : dt.Rows.Add(payment.LedgerID) : dt.Rows.Add(payment.LedgerID) ' a duplicate changes nothing
         Accounts.PatientAccount.UpdateLedgers(dt)
         Dim c = DAL.Models.Ledger.GetOneById(charge.LedgerID), p = DAL.Models.Ledger.GetOneById(payment.LedgerID)
         Assert.Equal((50D, 50D, True), (c.Total, c.PaidAmount, c.Paid))
