@@ -194,7 +194,7 @@ namespace CreditCard
                 return;
             }
 
-            string s = RawCardNumber.Length > 16 ? Encryption.Encryption.TripleDesDecode(RawCardNumber) : RawCardNumber;
+            string s = RawCardNumber.Length > 16 && Regex.IsMatch(RawCardNumber, @"[^\d\s-]") ? Encryption.Encryption.TripleDesDecode(RawCardNumber) : RawCardNumber;
             CardNumber = StringProcessing.ToDigitsOnly(s);
         }
 

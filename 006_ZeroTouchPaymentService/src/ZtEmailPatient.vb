@@ -166,7 +166,7 @@ Public Class ZtEmailPatient
     Me._patientEmail = ntp.PatientEmail
     Me._mobilePhone = ntp.PatientMobilePhone
     Me._ccNumber = DAL.Clean.CleanString(ntp.CCNumber, "")
-    If Not IsNumeric(Me._ccNumber) AndAlso
+    If Text.RegularExpressions.Regex.IsMatch(Me._ccNumber, "[^\d\s-]") AndAlso
       Not Me._ccNumber.Trim = "" Then
       Me._ccNumber = Encryption.Encryption.TripleDesDecode(Me._ccNumber)
     End If

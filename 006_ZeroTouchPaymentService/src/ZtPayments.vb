@@ -63,7 +63,7 @@ Friend Module ZtPayments
 
     Private Sub Charge(ntp As DAL.Models.NeedsToPay)
         Dim card = CleanString(ntp.CCNumber).Trim()
-        If Not IsNumeric(card) AndAlso card <> "" Then card = Encryption.Encryption.TripleDesDecode(card)
+        If Text.RegularExpressions.Regex.IsMatch(card, "[^\d\s-]") Then card = Encryption.Encryption.TripleDesDecode(card)
         Dim provider As New PaymentProviders.PayWayProvider With {
             .Amount = ntp.Amount, .OrderNumber = Guid.NewGuid().ToString("N"), .CustReference = ntp.PatientID.ToString(),
             .CardHolderName = ntp.CCHolderName, .CardNumber = card, .ExpiryMonth = ntp.CCExpiryMonth, .ExpiryYear = ntp.CCExpiryYear}

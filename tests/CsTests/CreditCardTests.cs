@@ -35,6 +35,7 @@ public class CreditCardTests
         Assert.Equal(Card.CardTypes.Visa, card.CardType);
         Assert.Equal("1111", card.Last4);
         Assert.Equal("12/2049", card.ExpiryDateString);
+        Assert.Equal(Visa, new Card("John Doe", "4111 1111 1111 1111", 12, 49).CardNumber);
     }
 
     [Fact]
