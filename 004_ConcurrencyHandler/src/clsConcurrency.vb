@@ -231,6 +231,8 @@ Public Class clsConcurrency
                                              "Parameters: " & ParameterList,
                                              "Rows Affected by update command : " & rowsAffected.ToString})
             e.Status = UpdateStatus.Continue
+        Finally
+            If _conSldb IsNot Nothing AndAlso _conSldb.State = ConnectionState.Open Then _conSldb.Close()
         End Try
 
     End Sub
@@ -330,7 +332,7 @@ Public Class clsConcurrency
                 ElseIf e.Row(i).GetType Is GetType(Decimal) Then
                     sqlcommand.Parameters.Add("@Param" & CStr(i), SqlDbType.Decimal).Value = e.Row.Item(i)
                 ElseIf e.Row(i).GetType Is GetType(Double) Then
-                    sqlcommand.Parameters.Add("@Param" & CStr(i), SqlDbType.Float).Value = e.Row.Item(i)
+                    sqlcommand.Parameters.Add("@Param" & CStr(i), SqlDbType.Float).Value = IIf(Double.IsNaN(e.Row.Item(i)), 0, e.Row.Item(i))
                 ElseIf e.Row(i).GetType Is GetType(Integer) Then
                     sqlcommand.Parameters.Add("@Param" & CStr(i), SqlDbType.Int).Value = e.Row.Item(i)
                 ElseIf e.Row(i).GetType Is GetType(Boolean) Then
@@ -529,9 +531,10 @@ Public Class clsConcurrency
                 If Not dbRow.IsClosed Then dbRow.Close()
             End If
 
-            ' Only the commands are disposed; the connection object stays on the field.
+            ' The commands are disposed and the connection closed; the connection object stays on the field.
             cmdInsert.Dispose()
             cmdSelect.Dispose()
+            If _conSldb.State = ConnectionState.Open Then _conSldb.Close()
         End Try
 
     End Sub

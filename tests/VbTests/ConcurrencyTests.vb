@@ -7,7 +7,8 @@ Public Class ConcurrencyTests
     ''' <summary>A table's row (key, a, b) read by an adapter whose RowUpdated handler calls clsConcurrency.</summary>
     Private Class Conflict
         Public ReadOnly Ds As New DataSet, Da As SqlDataAdapter, Table As String, Cols As String(), Id As Guid = Guid.NewGuid
-        Public Form As String = "ConcurrencyTests " & Guid.NewGuid.ToString, Unhandled As Boolean
+        Public Form As String = "ConcurrencyTests " & Guid.NewGuid.ToString, Unhandled As Boolean, HandlerCs As String = Cs
+        Public ReadOnly Handler As New ConcurrencyHandler.clsConcurrency
 
         Public Sub New(table As String, ParamArray cols As String())
             Me.Table = table : Me.Cols = cols
@@ -21,13 +22,12 @@ Public Class ConcurrencyTests
 
         Private Sub OnRowUpdated(sender As Object, e As SqlRowUpdatedEventArgs)
             If e.Status <> UpdateStatus.ErrorsOccurred OrElse Not TypeOf e.Errors Is DBConcurrencyException Then Return
-            Dim handler As New ConcurrencyHandler.clsConcurrency
             If Unhandled Then
-                handler.Unhandled(Cs, e, Form, e.StatementType.ToString, Ds, Table, Cols(0))
+                Handler.Unhandled(Cs, e, Form, e.StatementType.ToString, Ds, Table, Cols(0))
             ElseIf e.StatementType = StatementType.Update Then
-                handler.ConcurrencyUpdate(Cs, e, Form, Ds, Table, Cols(0))
+                Handler.ConcurrencyUpdate(Cs, e, Form, Ds, Table, Cols(0))
             Else
-                handler.ConcurrencyDelete(Cs, e, Form, Table, Cols(0))
+                Handler.ConcurrencyDelete(HandlerCs, e, Form, Table, Cols(0))
             End If
         End Sub
 
@@ -83,11 +83,16 @@ Public Class ConcurrencyTests
     <InlineData(False)>
     <InlineData(True)>
     Public Sub ConcurrencyDeleteRemovesTheRowWhetherChangedOrAlreadyGone(alreadyGone As Boolean)
-        Dim c As New Conflict("Arrivals", "ArrivalID", "PatientID", "ParentID")
-        Sql(If(alreadyGone, "DELETE FROM Arrivals WHERE ArrivalID = @p0", "UPDATE Arrivals SET ParentID = @p1 WHERE ArrivalID = @p0"), c.Id, Guid.NewGuid)
-        c.Row.Delete()
-        c.Da.Update(c.Ds, c.Table)
-        Assert.Null(c.DbRow())
+        ' The handlers' connections come from a pool of one: a connection the first leaves open fails the second conflict.
+        Dim pool As String = New SqlConnectionStringBuilder(Cs) With {.Pooling = True, .MaxPoolSize = 1, .ConnectTimeout = 2, .ApplicationName = Guid.NewGuid.ToString}.ConnectionString
+        Dim conflicts = {New Conflict("Arrivals", "ArrivalID", "PatientID", "ParentID") With {.HandlerCs = pool},
+                         New Conflict("Arrivals", "ArrivalID", "PatientID", "ParentID") With {.HandlerCs = pool}}
+        For Each c In conflicts
+            Sql(If(alreadyGone, "DELETE FROM Arrivals WHERE ArrivalID = @p0", "UPDATE Arrivals SET ParentID = @p1 WHERE ArrivalID = @p0"), c.Id, Guid.NewGuid)
+            c.Row.Delete()
+            c.Da.Update(c.Ds, c.Table)
+            Assert.Null(c.DbRow())
+        Next
     End Sub
 
     <Fact>
