@@ -59,6 +59,7 @@ Public Class Updater
       DownloadWc.DownloadFileAsync(_ztUpdateUri, ztNewPath)
     Catch ex As Exception
       modLocalSettings.ErrorSender.SendError("Updater - DownloadUpdate - DownloadFileAsync", ex, Nothing)
+      _downloading = False
     End Try
   End Sub
 
