@@ -122,7 +122,9 @@ Public Class PaymentPassTests
     Public Sub ACallWhileAPassRunsReturnsAtOnce()
         Dim ntp = NewNtp("4111111111111111")
         SyncLock ZeroTouchPaymentService.ZTPService.PassLock
-            Task.Run(Sub() _svc.CheckForItemsToProcess(Nothing)).Wait()
+            ' A thread of its own: a task's Wait may run it inline on this thread, which holds the lock.
+            Dim other As New Threading.Thread(Sub() _svc.CheckForItemsToProcess(Nothing))
+            other.Start() : other.Join()
             Assert.Equal("Pending", Reload(ntp).Status)
         End SyncLock
         _svc.CheckForItemsToProcess(Nothing)
