@@ -28,7 +28,7 @@ start_services() {
     --lower_case_table_names=1 --user=root --skip-grant-tables; wait_port 3307 || return 1
   mariadb --socket="$RUN/mariadb.sock" -e "CREATE DATABASE Clinic" || return 1
   start_bg sqlserver mono stubs/SqlServer/bin/Debug/SqlServerStandIn.exe 1433 3307; wait_port 1433 || return 1
-  mono stubs/SqlServer/bin/Debug/SqlServerStandIn.exe apply 000_DAL/schema.sql 3307 Clinic >"$RUN/schema.log" || return 1
+  mono stubs/SqlServer/bin/Debug/SqlServerStandIn.exe apply DAL/schema.sql 3307 Clinic >"$RUN/schema.log" || return 1
   start_bg payway mono stubs/PayWay/bin/Debug/PayWay.exe 8401 "$RUN/payway.cer"; wait_port 8401 || return 1
   start_bg eway mono stubs/Eway/bin/Debug/Eway.exe 8402 87654321 clinic@standin StandIn1 500000; wait_port 8402 || return 1
   start_bg smtpsink mono stubs/SmtpSink/bin/Debug/SmtpSink.exe 2525 "$RUN/mail"; wait_port 2525 || return 1

@@ -5,4 +5,4 @@ set -u
 cd "$(dirname "$0")/.."
 . scripts/services.sh
 prepare
-mono-service --no-daemon -l:"$RUN/ZeroTouchService.lock" 006_ZeroTouchPaymentService/src/bin/Debug/ZeroTouchPaymentService.exe
+mono-service --no-daemon -l:"$RUN/ZeroTouchService.lock" ZeroTouchPaymentService/src/bin/Debug/ZeroTouchPaymentService.exe

@@ -1,5 +1,5 @@
 // Stand-in for the eWAY managed-customer SOAP service (managedCreditCardPaymentTestSoap) that
-// 002_eWayTokenAPI's WCF client calls. SOAP 1.1 over HTTP on 127.0.0.1 only.
+// eWayTokenAPI's WCF client calls. SOAP 1.1 over HTTP on 127.0.0.1 only.
 //   Eway.exe PORT CUSTOMERID USERNAME PASSWORD LIMIT
 // Every call's eWAYHeader must carry CUSTOMERID/USERNAME/PASSWORD, else a SOAP fault.
 // Customers and their payments live in memory. A token payment is approved when the stored card

@@ -9,7 +9,7 @@ using DAL.Models;
 using Xunit;
 using Card = CreditCard.CreditCard;
 
-// Jobs of 003 and the rules they rest on. The Pcp tests use the database (scripts/services.sh).
+// Tests of CreditCard and the rules they rest on. The Pcp tests use the database (scripts/services.sh).
 public class CreditCardTests
 {
     const string Visa = "4111111111111111";

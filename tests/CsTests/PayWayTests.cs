@@ -4,7 +4,7 @@ using System.IO;
 using Fendador.PayWay;
 using Xunit;
 
-// Jobs of 005: the PayWay stand-in (stubs/PayWay) is started by scripts/services.sh and writes $RUN/payway.cer.
+// Tests of Fendador.PayWay: the PayWay stand-in (stubs/PayWay) is started by scripts/services.sh and writes $RUN/payway.cer.
 public class PayWayTests
 {
     static readonly string Run = Environment.GetEnvironmentVariable("RUN") ?? "run";

@@ -1,4 +1,4 @@
-' Jobs of 001 (Accounts) on the database of App.config "Sldb"; each test works on its own new patient ids.
+' Tests of Accounts on the database of App.config "Sldb"; each test works on its own new patient ids.
 Public Class AccountsTests
     Private Shared Function NewProduct(type As String, Optional price As Decimal = 0, Optional gst As Boolean = False) As Guid
         Dim id = Guid.NewGuid

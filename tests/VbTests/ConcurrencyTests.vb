@@ -1,4 +1,4 @@
-' Jobs of 004: clsConcurrency called from a SqlDataAdapter's RowUpdated handler when an update or delete
+' Tests of ConcurrencyHandler: clsConcurrency called from a SqlDataAdapter's RowUpdated handler when an update or delete
 ' meets a row changed or deleted in the database since it was read (database: App.config "Sldb").
 Public Class ConcurrencyTests
 

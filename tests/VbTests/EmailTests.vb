@@ -1,4 +1,4 @@
-' Jobs of 006 ZTEmail.SendMessages and EmailSms, against the SMTP sink (stubs/SmtpSink, keeping mail in $RUN/mail)
+' Tests of ZTEmail.SendMessages and EmailSms, against the SMTP sink (stubs/SmtpSink, keeping mail in $RUN/mail)
 ' that the shipped SmtpServers row points at, with the shipped SMS provider domain "sms.example".
 <Collection("ZeroTouch")>
 Public Class EmailTests

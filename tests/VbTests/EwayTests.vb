@@ -1,4 +1,4 @@
-' Jobs of 002 (eWayTokenAPI): the WCF client against the eWAY stand-in that scripts/services.sh starts
+' Tests of eWayTokenAPI: the WCF client against the eWAY stand-in that scripts/services.sh starts
 ' (merchant 87654321 / clinic@standin / StandIn1), and IxmenexEntities on the database.
 Public Class EwayTests
     Private Shared ReadOnly Header As New eWAYHeader With {.eWAYCustomerID = "87654321", .Username = "clinic@standin", .Password = "StandIn1"}

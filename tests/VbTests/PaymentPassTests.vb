@@ -1,4 +1,4 @@
-' Jobs of 006's payment pass (CheckForItemsToProcess) against the PayWay stand-in: it approves good cards
+' Tests of the ZeroTouch service's payment pass (CheckForItemsToProcess) against the PayWay stand-in: it approves good cards
 ' and declines numbers that fail the Luhn check.
 <Collection("ZeroTouch")>
 Public Class PaymentPassTests

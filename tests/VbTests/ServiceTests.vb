@@ -1,4 +1,4 @@
-' Jobs of 006 (the ZeroTouch service): start, stop, ApplyDbUpdates, the UDP event, the licence fallback.
+' Tests of the ZeroTouch service: start, stop, ApplyDbUpdates, the UDP event, the licence fallback.
 ' Both ZeroTouch test classes share the service's module state and the database's due payments, so they run alone.
 <CollectionDefinition("ZeroTouch", DisableParallelization:=True)>
 Public Class ZeroTouchCollection

@@ -1,4 +1,4 @@
-' StripeResponseMonitor (006) against the stand-ins of stubs/Checkout (Stripe API, PubNub, short-URL Lambda), the
+' StripeResponseMonitor against the stand-ins of stubs/Checkout (Stripe API, PubNub, short-URL Lambda), the
 ' database and UDP. One monitor for the class: each checkout result is published once and handled once.
 <Collection("ZeroTouch")>
 Public Class StripeTests

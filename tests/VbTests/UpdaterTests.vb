@@ -1,4 +1,4 @@
-' Jobs of 006 Updater and TimeUpdater, against stubs/Downloads (8407, serving $RUN/downloads), stubs/ZTUpdater1
+' Tests of Updater and TimeUpdater, against stubs/Downloads (8407, serving $RUN/downloads), stubs/ZTUpdater1
 ' and stubs/TimeServer (8406, 120 s ahead of this clock), as scripts/services.sh starts them.
 <Collection("ZeroTouch")>
 Public Class UpdaterTests
