@@ -2,7 +2,6 @@ using System;
 using System.ComponentModel;
 using System.Runtime.CompilerServices;
 using System.Timers;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace CreditCard
 {
@@ -124,7 +123,7 @@ namespace CreditCard
             bool result;
             if (_readingCard)
             {
-                if (c == Conversions.ToChar("\r"))
+                if (c == '\r')
                 {
                     result = true;
                 }
@@ -136,7 +135,7 @@ namespace CreditCard
                     result = true;
                 }
             }
-            else if (Operators.CompareString(Conversions.ToString(c), "%", false) == 0 || Operators.CompareString(Conversions.ToString(c), "?", false) == 0)
+            else if (c == '%' || c == '?')
             {
                 StartReading();
                 result = true;
@@ -154,7 +153,7 @@ namespace CreditCard
             _readingCard = true;
             StripeData = "";
 
-            tmrCardDone = new Timer(100.0);
+            tmrCardDone = new Timer(EndCardThreshold);
             tmrCardDone.SynchronizingObject = _syncObject;
             tmrCardDone.AutoReset = false;
             tmrCardDone.Start();

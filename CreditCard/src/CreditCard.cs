@@ -282,7 +282,6 @@ namespace CreditCard
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception e = ex;
 
                 AddError("Invalid card read");
 
@@ -367,7 +366,6 @@ namespace CreditCard
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception e = ex;
 
                 AddError("Invalid expiry date");
 
@@ -430,7 +428,7 @@ namespace CreditCard
             #region Luhn Algorithm
             // From http://stackoverflow.com/questions/185323/what-is-the-best-way-to-validate-a-credit-card-in-c-sharp
 
-            var digits = new int[CardNumber.Length - 1 + 1];
+            var digits = new int[CardNumber.Length];
 
             int i = 0;
             for (; i < CardNumber.Length; i++)
