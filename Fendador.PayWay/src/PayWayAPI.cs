@@ -660,16 +660,16 @@ namespace Fendador.PayWay
 					case '%':
 						if (bytes == null)
 							bytes = new byte[(len - pos) / 3];
-						int num2 = 0;
+						int byteCount = 0;
 						while (((pos + 2) < len) && (ch == '%')) 
 						{
-							bytes[num2++] = Convert.ToByte(s.Substring(pos + 1, 2), 0x10);
+							bytes[byteCount++] = Convert.ToByte(s.Substring(pos + 1, 2), 0x10);
 							pos += 3;
 							if (pos < len)
 								ch = s[pos];
 						}
-                        result.Append(enc.GetString(bytes, 0, num2));
-						if (num2 == 0)
+                        result.Append(enc.GetString(bytes, 0, byteCount));
+						if (byteCount == 0)
 						{
 							result.Append(ch);
 							pos++;
