@@ -447,10 +447,9 @@ Public Class clsConcurrency
                                  IDColumn As String,
                                  Optional IDColumn2 As String = "")
 
-        ' cmdInsert holds the DELETE command despite its name.
         Dim dbRow As SqlDataReader = Nothing 'Database table row that will be queried
         Dim builder As String = ""
-        Dim cmdInsert As SqlCommand
+        Dim cmdDelete As SqlCommand
         Dim cmdSelect As SqlCommand
 
         ' Called outside the Try, so a failure here goes back to the caller unreported.
@@ -462,23 +461,23 @@ Public Class clsConcurrency
 
         ' Expects e.Command's first parameter to be the IDColumn value and its second to be the
         ' IDColumn2 value, both Guids.
-        cmdInsert = New SqlCommand("DELETE FROM " & TableName & " WHERE " & IDColumn & " = @p1" & builder, _conSldb)
+        cmdDelete = New SqlCommand("DELETE FROM " & TableName & " WHERE " & IDColumn & " = @p1" & builder, _conSldb)
         cmdSelect = New SqlCommand("SELECT * FROM " & TableName & " WHERE " & IDColumn & " = @p1" & builder, _conSldb)
 
         Dim cmdString As String = GetFullStringForDeleteCommand(e.Command)
 
         Try
-            cmdInsert.Parameters.Add("@p1", SqlDbType.UniqueIdentifier).Value = e.Command.Parameters(0).Value
+            cmdDelete.Parameters.Add("@p1", SqlDbType.UniqueIdentifier).Value = e.Command.Parameters(0).Value
             cmdSelect.Parameters.Add("@p1", SqlDbType.UniqueIdentifier).Value = e.Command.Parameters(0).Value
 
             If IDColumn2.Length > 0 Then
-                cmdInsert.Parameters.Add("@p2", SqlDbType.UniqueIdentifier).Value = e.Command.Parameters(1).Value
+                cmdDelete.Parameters.Add("@p2", SqlDbType.UniqueIdentifier).Value = e.Command.Parameters(1).Value
                 cmdSelect.Parameters.Add("@p2", SqlDbType.UniqueIdentifier).Value = e.Command.Parameters(1).Value
             End If
 
             If _conSldb.State = ConnectionState.Closed Then _conSldb.Open()
             RemoveNothingFromVarCharParameters(cmdSelect)
-            ' The reader must be closed before cmdInsert runs on the same connection, because a
+            ' The reader must be closed before cmdDelete runs on the same connection, because a
             ' connection without MARS allows only one open reader.
             dbRow = cmdSelect.ExecuteReader()
 
@@ -504,10 +503,10 @@ Public Class clsConcurrency
 
                 dbRow.Close()
 
-                RemoveNothingFromVarCharParameters(cmdInsert)
+                RemoveNothingFromVarCharParameters(cmdDelete)
 
                 ' Don't re-insert the row in this case.
-                rowsAffected = cmdInsert.ExecuteNonQuery()
+                rowsAffected = cmdDelete.ExecuteNonQuery()
                 e.Status = UpdateStatus.Continue
 
                 If _conSldb.State = ConnectionState.Open Then _conSldb.Close()
@@ -520,7 +519,7 @@ Public Class clsConcurrency
             _eSender.SendError("ConcurrencyHandler - clsConcurrency - ConcurrencyDelete", ex,
                          {"Original concurrency delete command  : " & cmdString,
                           "Database row : " & DBrowString,
-                          "Command Issued to database to fix : " & cmdInsert.CommandText,
+                          "Command Issued to database to fix : " & cmdDelete.CommandText,
                           "Rows Affected by update command : " & rowsAffected.ToString})
         Finally
             'ENG-1446
@@ -532,7 +531,7 @@ Public Class clsConcurrency
             End If
 
             ' The commands are disposed and the connection closed; the connection object stays on the field.
-            cmdInsert.Dispose()
+            cmdDelete.Dispose()
             cmdSelect.Dispose()
             If _conSldb.State = ConnectionState.Open Then _conSldb.Close()
         End Try
