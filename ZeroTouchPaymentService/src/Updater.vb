@@ -41,7 +41,7 @@ Public Class Updater
       Return
     End If
     Try
-      Dim onlineVersion = New Version(e.Result.ToString())
+      Dim onlineVersion = New Version(e.Result)
       Dim ztVersion = GetZtVersion()
       If Not DAL.FileUtils.VersionGreater(onlineVersion, ztVersion) Then Return
       DownloadUpdate()

@@ -111,15 +111,15 @@ Public Class ZTEmail
 		' This loads the patient record again only so the name appears in the error report. It
 		' runs inside the callers' catch blocks, so a record that is missing or can't be read
 		' leaves the name out.
-		Dim patientDontint As Patient = Nothing
+		Dim patientRecord As Patient = Nothing
 		Try
-			patientDontint = Patient.GetOneById(emailPatient.PatientId)
+			patientRecord = Patient.GetOneById(emailPatient.PatientId)
 		Catch ex As Exception
 			additionalInfo.Add($"Patient not read: {ex.Message}")
 		End Try
 		additionalInfo.Add($"PatientID: {emailPatient.PatientId}")
 		additionalInfo.Add($"MobilePhone: {emailPatient.MobilePhone}")
-		additionalInfo.Add($"Patient name: {patientDontint?.FullName()}")
+		additionalInfo.Add($"Patient name: {patientRecord?.FullName()}")
 	End Sub
 
 	Private Shared Sub SendEmail(subject As String, message As String, patient As ZtEmailPatient, ccToPractice As Boolean)

@@ -9,7 +9,7 @@ Public Interface IPaymentProvider
 	Property ExpiryMonth As String
 	Property ExpiryYear As String
 
-	Function Initialise(p1 As String, p2 As String) As Boolean
+	Function Initialise(parameters As String, credentials As String) As Boolean
 	Function ProcessPayment() As GatewayResponse
 	Function GetOrderStatus() As GatewayResponse
 	Function GenerateLogText() As String

@@ -19,9 +19,9 @@ Namespace PaymentProviders
         Public Property CardHolderName As String
         Public Property CardNumber As String
 
-        Public Function Initialise(p1 As String, p2 As String) As Boolean Implements IPaymentProvider.Initialise
-            _api.Initialise(p1)
-            _credentials = p2
+        Public Function Initialise(parameters As String, credentials As String) As Boolean Implements IPaymentProvider.Initialise
+            _api.Initialise(parameters)
+            _credentials = credentials
             Return _api.IsInitialised()
         End Function
 
