@@ -1,4 +1,4 @@
--- The database of the practice: the tables and columns the parts use, then the rows the jobs need.
+-- The database of the practice: the tables and columns the parts use, then the rows the parts need.
 CREATE TABLE Patients (
   [PatientID] UNIQUEIDENTIFIER NOT NULL PRIMARY KEY,
   [ParentID] UNIQUEIDENTIFIER NULL,
