@@ -18,16 +18,16 @@ using MySqlConnector;
 
 namespace SqlServerStandIn
 {
-    class W : MemoryStream
+    class TdsWriter : MemoryStream
     {
-        public W B(int v) { WriteByte((byte)v); return this; }
-        public W U16(int v) { return B(v).B(v >> 8); }
-        public W U32(long v) { return U16((int)v).U16((int)(v >> 16)); }
-        public W U64(long v) { return U32(v).U32(v >> 32); }
-        public W Raw(byte[] b) { Write(b, 0, b.Length); return this; }
-        public W BV(string s) { return B(s.Length).Raw(Encoding.Unicode.GetBytes(s)); }
-        public W US(string s) { return U16(s.Length).Raw(Encoding.Unicode.GetBytes(s)); }
-        public W Token(int token, W body) { return B(token).U16((int)body.Length).Raw(body.ToArray()); }
+        public TdsWriter B(int v) { WriteByte((byte)v); return this; }
+        public TdsWriter U16(int v) { return B(v).B(v >> 8); }
+        public TdsWriter U32(long v) { return U16((int)v).U16((int)(v >> 16)); }
+        public TdsWriter U64(long v) { return U32(v).U32(v >> 32); }
+        public TdsWriter Raw(byte[] b) { Write(b, 0, b.Length); return this; }
+        public TdsWriter BV(string s) { return B(s.Length).Raw(Encoding.Unicode.GetBytes(s)); }
+        public TdsWriter US(string s) { return U16(s.Length).Raw(Encoding.Unicode.GetBytes(s)); }
+        public TdsWriter Token(int token, TdsWriter body) { return B(token).U16((int)body.Length).Raw(body.ToArray()); }
     }
 
     class Session
@@ -53,7 +53,7 @@ namespace SqlServerStandIn
                 s.Open(a[3]);
                 foreach (var batch in Regex.Split(File.ReadAllText(a[1]), @"^\s*GO\s*$", RegexOptions.Multiline | RegexOptions.IgnoreCase))
                 {
-                    s.Run(batch, new W());
+                    s.Run(batch, new TdsWriter());
                     if (s.LastError != null) { Console.Error.WriteLine(s.LastError); Environment.Exit(1); }
                 }
                 return;
@@ -85,7 +85,7 @@ namespace SqlServerStandIn
                 byte[] m;
                 while ((m = Read(out type, out status)) != null)
                 {
-                    var o = new W();
+                    var o = new TdsWriter();
                     if ((status & 8) != 0 && inTran) { Sql("ROLLBACK"); inTran = false; } // reset-connection flags
                     if ((status & 0x18) != 0) fmtOnly = browse = noCount = false;
                     if (type == 18) PreLogin(o);
@@ -122,7 +122,7 @@ namespace SqlServerStandIn
             return b;
         }
 
-        void Send(W o)
+        void Send(TdsWriter o)
         {
             var data = o.ToArray(); 
             int pos = 0, max = packetSize - 8;
@@ -139,35 +139,35 @@ namespace SqlServerStandIn
         }
 
         // PRELOGIN answer: VERSION 11.0.2100, ENCRYPTION = NOT_SUP (no TLS), INSTOPT, MARS off.
-        static void PreLogin(W o) { o.Raw(new byte[] { 0, 0, 21, 0, 6, 1, 0, 27, 0, 1, 2, 0, 28, 0, 1, 4, 0, 29, 0, 1, 0xFF, 11, 0, 0x08, 0x34, 0, 0, 2, 0, 0 }); }
+        static void PreLogin(TdsWriter o) { o.Raw(new byte[] { 0, 0, 21, 0, 6, 1, 0, 27, 0, 1, 2, 0, 28, 0, 1, 4, 0, 29, 0, 1, 0xFF, 11, 0, 0x08, 0x34, 0, 0, 2, 0, 0 }); }
 
-        void Login(byte[] m, W o)
+        void Login(byte[] m, TdsWriter o)
         {
             packetSize = Math.Max(512, Math.Min(32767, BitConverter.ToInt32(m, 8)));
             string database = Encoding.Unicode.GetString(m, BitConverter.ToUInt16(m, 68), 2 * BitConverter.ToUInt16(m, 70));
             try { Open(database); }
             catch (Exception e) { Err(o, 4060, e.Message); Done(o, 0xFD, Error, 0, 0); return; }
             if (database == "") database = "master";
-            o.Token(0xE3, new W().B(1).BV(database).BV("master"));
-            o.Token(0xE3, new W().B(7).B(5).Raw(Collation).B(0));
-            o.Token(0xE3, new W().B(4).BV(packetSize.ToString()).BV("4096"));
-            o.Token(0xAD, new W().B(1).B(0x74).B(0).B(0).B(4).BV("Microsoft SQL Server").B(11).B(0).B(0x08).B(0x34));
+            o.Token(0xE3, new TdsWriter().B(1).BV(database).BV("master"));
+            o.Token(0xE3, new TdsWriter().B(7).B(5).Raw(Collation).B(0));
+            o.Token(0xE3, new TdsWriter().B(4).BV(packetSize.ToString()).BV("4096"));
+            o.Token(0xAD, new TdsWriter().B(1).B(0x74).B(0).B(0).B(4).BV("Microsoft SQL Server").B(11).B(0).B(0x08).B(0x34));
             Done(o, 0xFD, 0, 0, 0);
         }
 
         // Transaction manager request: BeginTransaction, Commit, Rollback of SqlConnection.
-        void Tran(BinaryReader r, W o)
+        void Tran(BinaryReader r, TdsWriter o)
         {
             r.BaseStream.Position = r.ReadInt32();
             int kind = r.ReadUInt16();
             try
             {
-                if (kind == 5) { Sql("START TRANSACTION"); inTran = true; o.Token(0xE3, new W().B(8).B(8).U64(++tranId).B(0)); }
+                if (kind == 5) { Sql("START TRANSACTION"); inTran = true; o.Token(0xE3, new TdsWriter().B(8).B(8).U64(++tranId).B(0)); }
                 else if (kind == 7 || kind == 8)
                 {
                     Sql(kind == 7 ? "COMMIT" : "ROLLBACK");
                     inTran = false;
-                    o.Token(0xE3, new W().B(kind == 7 ? 9 : 10).B(0).B(8).U64(tranId));
+                    o.Token(0xE3, new TdsWriter().B(kind == 7 ? 9 : 10).B(0).B(8).U64(tranId));
                 }
                 Done(o, 0xFD, 0, 0, 0);
             }
@@ -177,7 +177,7 @@ namespace SqlServerStandIn
         void Sql(string s) { new MySqlCommand(s, db).ExecuteNonQuery(); }
 
         // RPC: sp_executesql (statement, parameter declarations, parameters) and sp_reset_connection.
-        void Rpc(BinaryReader r, W o)
+        void Rpc(BinaryReader r, TdsWriter o)
         {
             r.BaseStream.Position = r.ReadInt32();
             while (r.BaseStream.Position < r.BaseStream.Length)
@@ -262,7 +262,7 @@ namespace SqlServerStandIn
         }
 
         // Runs a batch (or the statement of sp_executesql) and writes its results, counts and errors.
-        void Run(string batch, W o, bool proc = false, IEnumerable<MySqlParameter> ps = null)
+        void Run(string batch, TdsWriter o, bool proc = false, IEnumerable<MySqlParameter> ps = null)
         {
             int doneTok = proc ? 0xFF : 0xFD;
             LastError = null;
@@ -306,9 +306,9 @@ namespace SqlServerStandIn
             if (proc) { o.B(0x79).U32(0); Done(o, 0xFE, 0, 0, 0); } else Done(o, 0xFD, 0, 0, 0);
         }
 
-        static void Done(W o, int token, int status, int cmd, long rows) { o.B(token).U16(status).U16(cmd).U64(Math.Max(0, rows)); }
+        static void Done(TdsWriter o, int token, int status, int cmd, long rows) { o.B(token).U16(status).U16(cmd).U64(Math.Max(0, rows)); }
 
-        void Err(W o, int number, string msg) { o.Token(0xAA, new W().U32(number).B(1).B(16).US(msg).BV("StandIn").BV("").U32(1)); }
+        void Err(TdsWriter o, int number, string msg) { o.Token(0xAA, new TdsWriter().U32(number).B(1).B(16).US(msg).BV("StandIn").BV("").U32(1)); }
 
         // Column kinds: uniqueidentifier, bit, tinyint, smallint, int, bigint, float, real, datetime (with their
         // nullable and fixed TDS types and lengths), then 'd' decimal, 'x' varbinary, 'n' nvarchar.
@@ -319,7 +319,7 @@ namespace SqlServerStandIn
             { typeof(double), 'f' }, { typeof(float), 'r' }, { typeof(DateTime), 'w' }, { typeof(decimal), 'd' }, { typeof(byte[]), 'x' } };
 
         // Writes COLMETADATA (and, in browse mode, TABNAME and COLINFO for key information) and the rows.
-        int Result(MySqlDataReader rd, W o)
+        int Result(MySqlDataReader rd, TdsWriter o)
         {
             var schema = rd.GetSchemaTable();
             int n = rd.FieldCount;
@@ -355,10 +355,10 @@ namespace SqlServerStandIn
             }
             if (browse)
             {
-                var tn = new W();
+                var tn = new TdsWriter();
                 foreach (var t in tables) tn.B(1).US(t);
                 o.Token(0xA4, tn);
-                var ci = new W();
+                var ci = new TdsWriter();
                 for (int i = 0; i < n; i++)
                 {
                     var c = schema.Rows[i];
@@ -377,7 +377,7 @@ namespace SqlServerStandIn
             return rows.Count;
         }
 
-        static void Cell(W o, char k, int size, bool fixd, object v)
+        static void Cell(TdsWriter o, char k, int size, bool fixd, object v)
         {
             int j = Kinds.IndexOf(k);
             if (v is DBNull) { if (size == 0xFFFF) o.U64(-1); else if (k == 'x' || k == 'n') o.U16(0xFFFF); else o.B(0); return; }
